@@ -93,7 +93,8 @@ Module Instance
                     Send(s, r.ToArray())
                     If session Is Nothing Then Exit Do
                 Loop
-            Catch ex As IO.IOException
+            Catch ex As Exception
+                Console.WriteLine("{0:s} Connection ended: {1}", Date.Now, ex.Message)
             End Try
         End Using
     End Sub
