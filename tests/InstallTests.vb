@@ -35,6 +35,19 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub DatabaseCheck_WithoutItsDatabase_ListsTheRefusedLogin_WithoutThePassword()
+        Host.StartInstance()
+        Using f As New frmMain
+            ' The Lizenz step creates the login, but not MultiBaseCS_Home.
+            Host.Run(f, "CreateAndInitDatabase_MultiBaseCS_Lizenz")
+            Assert.False(f.IsDataBaseInstalled_MultiBaseCS(True))
+            Dim sLine As String = Host.Lines(f).Single()
+            Assert.StartsWith("ERROR: ConnectDatabase: Cannot open database ""MultiBaseCS_Home"" requested by the login.", sLine)
+            Assert.EndsWith("User ID=MultiBaseCS_HomeUser;Password=***", sLine)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DatabaseStep_RunAgain_ListsSqlServersErrors_AndTheRestStillRuns()
         Host.StartInstance()
         Using f As New frmMain
