@@ -12,7 +12,8 @@ Module Setup
             Dim i As Integer = a.IndexOf("="c)
             If a.StartsWith("/") AndAlso i > 0 Then opts(a.Substring(1, i - 1)) = a.Substring(i + 1).Trim(""""c)
         Next
-        Dim sDir As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location)
+        Dim sSelf As String = Reflection.Assembly.GetEntryAssembly().Location
+        Dim sDir As String = IO.Path.GetDirectoryName(sSelf)
 
         If opts.ContainsKey("INSTANCE") Then
             Dim log As New IO.StreamWriter(IO.Path.Combine(sDir, opts("INSTANCE") & ".log"), True) With {.AutoFlush = True}
@@ -42,7 +43,7 @@ Module Setup
             Return 1
         End If
 
-        Dim psi As New ProcessStartInfo(Reflection.Assembly.GetEntryAssembly().Location, "/INSTANCE=" & sName & " ""/SAPWD=" & opts("SAPWD") & """") With {
+        Dim psi As New ProcessStartInfo(sSelf, "/INSTANCE=" & sName & " ""/SAPWD=" & opts("SAPWD") & """") With {
             .UseShellExecute = False,
             .RedirectStandardInput = True,
             .RedirectStandardOutput = True,
