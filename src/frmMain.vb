@@ -1891,8 +1891,8 @@ Public Class frmMain
 
     ''' <summary>
     ''' This runs the prerequisite checks in a fixed order and stops at the first blocker. It then
-    ''' finds the first missing part of the installation (instance, Home, Beringer, Referenz, map
-    ''' data), puts the matching WorkMode into cmdStart.Tag and returns. Clicking the button runs
+    ''' finds the first missing part of the installation (instance, Home, Beringer, Referenz, Lizenz,
+    ''' map data), puts the matching WorkMode into cmdStart.Tag and returns. Clicking the button runs
     ''' DoWork from that step onward.
     ''' </summary>
     Private Sub CheckWork()
@@ -2152,6 +2152,24 @@ Public Class frmMain
                 Exit Sub
             Else
                 Call AddListItem("Die MultiBaseCS Referenzdatenbank ist eingerichtet.", Icons.icoOK)
+            End If
+
+            If IsDataBaseInstalled_MultiBaseCS_Lizenz() = False Then
+                Call AddListItem("Die MultiBaseCS Lizenzdatenbank ist bisher nicht eingerichtet.", Icons.icoWarning)
+                With Me.cmdStart
+                    .Enabled = True
+                    .Tag = CType(WorkMode.InstallDatabaseLizenz, Integer)
+                End With
+                Me.Cursor = Cursors.Default
+                Me.UseWaitCursor = False
+                Application.DoEvents()
+                Call SetButtonText()
+                If RestartPending = True AndAlso _IgnoreMustRestart = False Then
+                    Call AddListItem("Es ist ein Neustart erforderlich.", Icons.icoWarning)
+                End If
+                Exit Sub
+            Else
+                Call AddListItem("Die MultiBaseCS Lizenzdatenbank ist eingerichtet.", Icons.icoOK)
             End If
 
             If IsDataBaseInstalled_MapData(False) = False Then

@@ -35,6 +35,19 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub Checks_WithOnlyTheLizenzDatabaseMissing_OfferTheLizenzStep()
+        Host.StartInstance()
+        Using f As New frmMain
+            For Each sCreate As String In {"CreateAndInitDatabase_MultiBaseCS", "CreateAndInitDatabase_MultiBaseCS_BirdBaseBeringer", "CreateAndInitDatabase_MultiBaseCS_Referenz", "CreateAndInitDatabase_MapData"}
+                Host.Run(f, sCreate)
+            Next
+            Host.Run(f, "CheckWork")
+            Assert.Equal("Die MultiBaseCS Lizenzdatenbank ist bisher nicht eingerichtet.", Host.Lines(f).Last())
+            Assert.Equal("MultiBaseCS Lizenzdatenbank einrichten", f.cmdStart.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DatabaseCheck_WithoutItsDatabase_ListsTheRefusedLogin_WithoutThePassword()
         Host.StartInstance()
         Using f As New frmMain
