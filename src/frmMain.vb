@@ -43,8 +43,8 @@ Public Class frmMain
     End Enum
     ''' <summary>
     ''' _MustRestart is set only by CheckAndReplaceRegKey after it has changed the locale, and
-    ''' InstallInstance checks it. _IgnoreMustRestart is set only when the user confirms the restart
-    ''' prompt on a click, and CheckWork reads it.
+    ''' CheckWork and InstallInstance check it. _IgnoreMustRestart is set only when the user
+    ''' confirms the restart prompt on a click, and CheckWork reads it.
     ''' </summary>
     Private _MustRestart As Boolean = False
     Private _IgnoreMustRestart As Boolean = False
@@ -1993,7 +1993,7 @@ Public Class frmMain
             ' it can stop the wizard right away.
             Call CheckAndReplaceRegKey()
 
-            If RestartPending = True AndAlso _IgnoreMustRestart = False Then
+            If (_MustRestart = True OrElse RestartPending = True) AndAlso _IgnoreMustRestart = False Then
                 Call AddListItem("Es ist ein Neustart erforderlich.", Icons.icoWarning)
                 Me.cmdStart.Enabled = True
                 Me.Cursor = Cursors.Default

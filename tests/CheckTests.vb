@@ -81,6 +81,8 @@ Public Class CheckTests
             Assert.Equal(Application.ExecutablePath, Registry.LocalMachine.OpenSubKey(RunOnce).GetValue("MultiBaseCS Datenbanksetup"))
             Assert.StartsWith("Zum Fortsetzen der Datenbankinstallation ist ein Neustart erforderlich.", p.Texts.Single())
             Assert.Equal({"Registry-Einstellungen wurden angepasst.", "Es ist ein Neustart erforderlich."}, Host.Lines(f).SkipWhile(Function(s) Not s.StartsWith("Prüfe Registry")).Skip(1).Take(2))
+            Assert.Equal("Es ist ein Neustart erforderlich.", Host.Lines(f).Last())
+            Assert.Equal("Schließen", f.cmdStart.Text)
 
             Host.Run(f, "InstallInstance")
             Assert.StartsWith("Zum Fortsetzen der Installation ist ein Neustart erforderlich.", p.Texts.Last())
