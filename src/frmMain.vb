@@ -944,6 +944,13 @@ Public Class frmMain
                 End Try
             End If
 
+            Try
+                oCmd = New SqlClient.SqlCommand("USE MultiBaseCS_MapData", oConn)
+                oCmd.ExecuteNonQuery()
+            Catch ex As Exception
+                Call AddListItem("ERROR: CreateAndInitDatabase_MapData: USE MultiBaseCS_MapData: " & ex.Message, Icons.icoError)
+            End Try
+
             ' *** Create Home-User
             Try
                 oCmd = New SqlClient.SqlCommand("CREATE USER MultiBaseCS_HomeUser", oConn)
@@ -1369,6 +1376,8 @@ Public Class frmMain
         Catch ex As Exception
             Call AddListItem("ERROR: IsDataBaseInstalled_MultiBaseCS: " & ex.Message, Icons.icoError)
             Return False
+        Finally
+            If hConn IsNot Nothing Then hConn.Close()
         End Try
 
     End Function
@@ -1409,6 +1418,8 @@ Public Class frmMain
         Catch ex As Exception
             Call AddListItem("ERROR: IsDataBaseInstalled_Beringer: " & ex.Message, Icons.icoError)
             Return False
+        Finally
+            If hConn IsNot Nothing Then hConn.Close()
         End Try
 
     End Function
@@ -1440,6 +1451,8 @@ Public Class frmMain
 
         Catch ex As Exception
             Return False
+        Finally
+            If hConn IsNot Nothing Then hConn.Close()
         End Try
 
     End Function
@@ -1476,6 +1489,8 @@ Public Class frmMain
 
         Catch ex As Exception
             Return False
+        Finally
+            If hConn IsNot Nothing Then hConn.Close()
         End Try
 
     End Function
@@ -1780,6 +1795,8 @@ Public Class frmMain
 
         Catch ex As Exception
             Return False
+        Finally
+            If hConn IsNot Nothing Then hConn.Close()
         End Try
 
     End Function
