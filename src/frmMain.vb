@@ -1499,7 +1499,7 @@ Public Class frmMain
     ''' This is True when the Install value under NDP\v3.5 is a number of 1 or more. A missing key
     ''' or value leaves sReleaseNr empty, which is not numeric, so the result is False.
     ''' </summary>
-    Public Function IsFramwork35Installed() As Boolean
+    Public Function IsFramework35Installed() As Boolean
         Dim regKey As Microsoft.Win32.RegistryKey
         Dim sPath As String
         Dim sReleaseNr As String = ""
@@ -1520,7 +1520,7 @@ Public Class frmMain
 
     End Function
 
-    Public Function IsFramwork48Installed() As Boolean
+    Public Function IsFramework48Installed() As Boolean
         Dim regKey As Microsoft.Win32.RegistryKey
         Dim sPath As String
         Dim sReleaseNr As String = ""
@@ -1957,14 +1957,14 @@ Public Class frmMain
 
             ' Both framework checks run before stopping, so both results appear in the list in one
             ' pass.
-            If IsFramwork35Installed() = False Then
+            If IsFramework35Installed() = False Then
                 Call AddListItem("Microsoft .net Framework 3.5 ist nicht vorhanden.", Icons.icoError)
                 bErr = True
             Else
                 Call AddListItem("Microsoft .net Framework 3.5 ist vorhanden.", Icons.icoOK)
             End If
 
-            If IsFramwork48Installed() = False Then
+            If IsFramework48Installed() = False Then
                 Call AddListItem("Microsoft .net Framework 4.8 ist nicht vorhanden.", Icons.icoError)
                 bErr = True
             Else
