@@ -2235,7 +2235,7 @@ Public Class frmMain
     ''' This handles Shown, not Load, so the form is already on screen while the checks run and fill
     ''' the list.
     ''' </summary>
-    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         ' The column is kept 20 pixels narrower than the list. With the designer's width of 560,
         ' the column is 540 wide.
         Me.lstEvents.Columns.Item(0).Width = Me.lstEvents.Width - 20
