@@ -130,7 +130,7 @@ Public Class frmMain
     ''' or on a pending restart unless IgnoreRestartPending is True.
     ''' </summary>
     Private Sub DoWork(ByVal Modus As WorkMode, ByVal IgnoreRestartPending As Boolean)
-        Dim sINI As String
+        Dim sSummaryLog As String
         Try
             If RestartPending = True AndAlso IgnoreRestartPending = False Then
                 Call AddListItem("Es ist ein Neustart erforderlich.", Icons.icoWarning)
@@ -170,10 +170,10 @@ Public Class frmMain
                         Call AddListItem("Bitte wenden Sie sich an den MultiBaseCS Support.", Icons.icoError)
                         ' The summary log path is fixed. If the file is not there, the offer to
                         ' open it is skipped and only the error lines remain.
-                        sINI = "C:\Program Files\Microsoft SQL Server\160\Setup Bootstrap\Log\Summary.txt"
-                        If IO.File.Exists(sINI) = True Then
+                        sSummaryLog = "C:\Program Files\Microsoft SQL Server\160\Setup Bootstrap\Log\Summary.txt"
+                        If IO.File.Exists(sSummaryLog) = True Then
                             If MessageBox.Show("Möchten Sie die Protokolldatei mit der Zusammenfassung der Installationsdaten öffnen?" & ControlChars.CrLf & ControlChars.CrLf & "Unter Umständen kann der Grund für die fehlerhafte Installation mit den Hinweisen in dieser Datei ermittelt werden", "MultiBaseCS", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
-                                Process.Start(sINI)
+                                Process.Start(sSummaryLog)
                             End If
                         End If
                         Me.cmdStart.Tag = CType(WorkMode.Close, Integer)
@@ -1317,11 +1317,11 @@ Public Class frmMain
     ''' decides whether a failed connection is listed.
     ''' </summary>
     Private Function IsInstanceInstalled(LogError As Boolean) As Boolean
-        Dim iConn As SqlClient.SqlConnection
+        Dim oConn As SqlClient.SqlConnection
 
         Try
-            iConn = ConnectDatabase(Database.Master, True, LogError)
-            If iConn Is Nothing Then
+            oConn = ConnectDatabase(Database.Master, True, LogError)
+            If oConn Is Nothing Then
                 Return False
             End If
 
