@@ -521,7 +521,7 @@ Public Class frmMain
                         regKey.CreateSubKey(sKey)
                         regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sKey, True)
                     End If
-                    regKey.SetValue("MultiBaseCS Datenbanksetup", Application.ExecutablePath.ToString)
+                    regKey.SetValue("MultiBaseCS Datenbanksetup", Application.ExecutablePath)
                 End If
 
                 If MessageBox.Show("Zum Fortsetzen der Datenbankinstallation ist ein Neustart erforderlich." & ControlChars.CrLf & ControlChars.CrLf & "Möchten Sie Windows jetzt neu starten?", "MultiBaseCS", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
