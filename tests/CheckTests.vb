@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 to 5 and 12: the start, the checks before the install, and closing.</summary>
+''' <summary>The start, the checks before the install, and closing.</summary>
 Public Class CheckTests
 
     Private Const InstallInstance As Integer = 1, InstallDatabaseMap As Integer = 6

@@ -1,4 +1,4 @@
-''' <summary>Jobs 6 to 11 and 13: the instance, the five database steps and their failures.</summary>
+''' <summary>The instance, the five database steps and their failures.</summary>
 Public Class InstallTests
 
     Private Const InstallInstance As Integer = 1, InstallDatabaseMap As Integer = 6, Close As Integer = 7
