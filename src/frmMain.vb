@@ -1369,8 +1369,6 @@ Public Class frmMain
             hCmd.CommandTimeout = 500
             hCmd.ExecuteScalar()
 
-            hConn.Close()
-
             Return True
 
         Catch ex As Exception
@@ -1411,8 +1409,6 @@ Public Class frmMain
             hCmd.CommandTimeout = 500
             hCmd.ExecuteScalar()
 
-            hConn.Close()
-
             Return True
 
         Catch ex As Exception
@@ -1444,8 +1440,6 @@ Public Class frmMain
             If CBool(hCmd.ExecuteScalar) = False Then
                 Return False
             End If
-
-            hConn.Close()
 
             Return True
 
@@ -1482,8 +1476,6 @@ Public Class frmMain
             hCmd = New SqlClient.SqlCommand("USE MultiBaseCS_Referenz; SELECT * FROM MultiBaseCS_Referenz", hConn)
             hCmd.CommandTimeout = 500
             hCmd.ExecuteScalar()
-
-            hConn.Close()
 
             Return True
 
@@ -1788,8 +1780,6 @@ Public Class frmMain
             If CBool(hCmd.ExecuteScalar) = False Then
                 Return False
             End If
-
-            hConn.Close()
 
             Return True
 
